@@ -198,6 +198,7 @@ Public Module ID3Module
 
             If CBool(songStuff.GetUpperBound(0) >= 4) Then
                 If CBool(songStuff(4)) Then
+                    startbyte = UBound(data) + 1
                     ReDim Preserve data(UBound(data) + 34 - 3)
                     data(startbyte) = Asc("T")
                     data(startbyte + 1) = Asc("C")

@@ -78,6 +78,15 @@ Public Class ID3ModuleTests
         Assert.Equal({"Other", "Name", "Disc"}, {info(0), info(1), info(2)})
     End Sub
 
+    <Fact>
+    Public Sub WriteID3_AudiobookAloneKeepsTheHeader()
+        Dim mp3 As String = NewMp3()
+
+        WriteID3(mp3, New Object() {"", "", "", Nothing, True, Nothing, 0})
+
+        Assert.StartsWith(Audiobook, ReadTagged(mp3, Trailer("", "", "", 101)).Substring(10))
+    End Sub
+
     'an ID3v2.3 file built byte by byte: text frames, then an APIC frame that claims apicSize bytes
     Private Shared Function BuiltMp3(png As Byte(), apicSize As Integer) As String
         Dim frames As String = Frame("TPE1", "Singer") & Frame("TIT2", "Song") & Frame("TALB", "Record") &
