@@ -18,17 +18,18 @@ Public Module ID3Module
                 ReDim data(thisinfo(5) + 9)
 
                 ts = File.Open(thisFile.FullName, FileMode.Open)
+                Try
+                    ts.Read(data, 0, thisinfo(5) + 10)
 
-                ts.Read(data, 0, thisinfo(5) + 10)
-
-                ReDim data(thisFile.Length - thisinfo(5) - 11)
+                    ReDim data(thisFile.Length - thisinfo(5) - 11)
 
 
-                ts.Read(data, 0, thisFile.Length - thisinfo(5) - 10)
+                    ts.Read(data, 0, thisFile.Length - thisinfo(5) - 10)
+                Finally
+                    ts.Close()
+                End Try
 
-                ts.Close()
-
-                For i = data.GetUpperBound(0) - 2 To data.GetUpperBound(0) - 150 Step -1
+                For i = data.GetUpperBound(0) - 127 To data.GetUpperBound(0) - 150 Step -1
                     If Chr(data(i)) = "T" And Chr(data(i + 1)) = "A" And Chr(data(i + 2)) = "G" Then
                         ReDim Preserve data(i - 1)
                         Exit For
@@ -363,11 +364,11 @@ Public Module ID3Module
                 FileClose()
 
             Catch ex As Exception
-
+                Throw
             End Try
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -454,7 +455,7 @@ Public Module ID3Module
 
 
             If thisFile.Exists Then
-                fs = File.Open(strFileIn, FileMode.Open)
+                fs = File.Open(strFileIn, FileMode.Open, FileAccess.Read)
             Else
                 GetInfo = Nothing
                 Exit Function

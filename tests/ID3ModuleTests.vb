@@ -76,6 +76,8 @@ Public Class ID3ModuleTests
         Assert.DoesNotContain("APIC", tag)
         info = GetInfo(mp3)
         Assert.Equal({"Other", "Name", "Disc"}, {info(0), info(1), info(2)})
+
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() WriteID3(mp3, New Object() {"Other", "Name", "Disc", Nothing, False, Nothing}))
     End Sub
 
     <Fact>
@@ -123,7 +125,7 @@ Public Class ID3ModuleTests
         RemoveID3(mp3)
         Assert.Equal(Audio, File.ReadAllBytes(mp3))
 
-        WriteID3(mp3, New Object() {"Artist", "Title", "Album", Picture(ImageFormat.Jpeg), False, Nothing, 1})
+        WriteID3(mp3, New Object() {"Artist", "STAGE", "Album", Picture(ImageFormat.Jpeg), False, Nothing, 1})
         RemoveID3(mp3)
         Assert.Equal(Audio, File.ReadAllBytes(mp3))
     End Sub
