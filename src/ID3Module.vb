@@ -79,11 +79,11 @@ Public Module ID3Module
             data(9) = Asc("9")
 
             'album
-            Dim thisArtist As String = songStuff(2)
-            If thisArtist <> "" Then
-                CBin(Len(thisArtist) + 1, bstrA, bstrB, bstrC, bstrD)
+            Dim thisAlbum As String = songStuff(2)
+            If thisAlbum <> "" Then
+                CBin(Len(thisAlbum) + 1, bstrA, bstrB, bstrC, bstrD)
                 startbyte = UBound(data) + 1
-                ReDim Preserve data(UBound(data) + 11 + Len(thisArtist))
+                ReDim Preserve data(UBound(data) + 11 + Len(thisAlbum))
                 data(startbyte) = Asc("T")
                 data(startbyte + 1) = Asc("A")
                 data(startbyte + 2) = Asc("L")
@@ -95,18 +95,18 @@ Public Module ID3Module
 
                 startbyte = startbyte + 11
 
-                For i = 1 To Len(thisArtist)
-                    data(startbyte) = Asc(Mid(thisArtist, i, 1))
+                For i = 1 To Len(thisAlbum)
+                    data(startbyte) = Asc(Mid(thisAlbum, i, 1))
                     startbyte = startbyte + 1
                 Next
             End If
 
             'artist
-            Dim thisSong As String = songStuff(0)
-            If thisSong <> "" Then
-                CBin(Len(thisSong) + 1, bstrA, bstrB, bstrC, bstrD)
+            Dim thisArtist As String = songStuff(0)
+            If thisArtist <> "" Then
+                CBin(Len(thisArtist) + 1, bstrA, bstrB, bstrC, bstrD)
                 startbyte = UBound(data) + 1
-                ReDim Preserve data(UBound(data) + 11 + Len(thisSong))
+                ReDim Preserve data(UBound(data) + 11 + Len(thisArtist))
                 data(startbyte) = Asc("T")
                 data(startbyte + 1) = Asc("P")
                 data(startbyte + 2) = Asc("E")
@@ -118,8 +118,8 @@ Public Module ID3Module
 
                 startbyte = startbyte + 11
 
-                For i = 1 To Len(thisSong)
-                    data(startbyte) = Asc(Mid(thisSong, i, 1))
+                For i = 1 To Len(thisArtist)
+                    data(startbyte) = Asc(Mid(thisArtist, i, 1))
                     startbyte = startbyte + 1
                 Next
             End If
@@ -148,11 +148,11 @@ Public Module ID3Module
             End If
 
             'song Title
-            Dim thisAlbumTitle As String = songStuff(1)
-            If thisAlbumTitle <> "" Then
-                CBin(Len(thisAlbumTitle) + 1, bstrA, bstrB, bstrC, bstrD)
+            Dim thisSongTitle As String = songStuff(1)
+            If thisSongTitle <> "" Then
+                CBin(Len(thisSongTitle) + 1, bstrA, bstrB, bstrC, bstrD)
                 startbyte = UBound(data) + 1
-                ReDim Preserve data(UBound(data) + 11 + Len(thisAlbumTitle))
+                ReDim Preserve data(UBound(data) + 11 + Len(thisSongTitle))
                 data(startbyte) = Asc("T")
                 data(startbyte + 1) = Asc("I")
                 data(startbyte + 2) = Asc("T")
@@ -164,8 +164,8 @@ Public Module ID3Module
 
                 startbyte = startbyte + 11
 
-                For i = 1 To Len(thisAlbumTitle)
-                    data(startbyte) = Asc(Mid(thisAlbumTitle, i, 1))
+                For i = 1 To Len(thisSongTitle)
+                    data(startbyte) = Asc(Mid(thisSongTitle, i, 1))
                     startbyte = startbyte + 1
                 Next
             End If
@@ -304,30 +304,18 @@ Public Module ID3Module
             startbyte = startbyte + 3
 
             'title
-            If Not IsNothing(thisAlbumTitle) Then
-                If thisAlbumTitle.Length > 30 Then thisAlbumTitle = Mid(thisAlbumTitle, 1, 30)
-                For i = 1 To Len(thisAlbumTitle)
-                    data(startbyte) = Asc(Mid(thisAlbumTitle, i, 1))
+            If Not IsNothing(thisSongTitle) Then
+                If thisSongTitle.Length > 30 Then thisSongTitle = Mid(thisSongTitle, 1, 30)
+                For i = 1 To Len(thisSongTitle)
+                    data(startbyte) = Asc(Mid(thisSongTitle, i, 1))
                     startbyte = startbyte + 1
                 Next
-                startbyte = startbyte + (30 - thisAlbumTitle.Length)
+                startbyte = startbyte + (30 - thisSongTitle.Length)
             Else
                 startbyte = startbyte + 30
             End If
 
             'artist
-            If Not IsNothing(thisSong) Then
-                If thisSong.Length > 30 Then thisSong = Mid(thisSong, 1, 30)
-                For i = 1 To Len(thisSong)
-                    data(startbyte) = Asc(Mid(thisSong, i, 1))
-                    startbyte = startbyte + 1
-                Next
-                startbyte = startbyte + (30 - thisSong.Length)
-            Else
-                startbyte = startbyte + 30
-            End If
-
-            'album
             If Not IsNothing(thisArtist) Then
                 If thisArtist.Length > 30 Then thisArtist = Mid(thisArtist, 1, 30)
                 For i = 1 To Len(thisArtist)
@@ -335,6 +323,18 @@ Public Module ID3Module
                     startbyte = startbyte + 1
                 Next
                 startbyte = startbyte + (30 - thisArtist.Length)
+            Else
+                startbyte = startbyte + 30
+            End If
+
+            'album
+            If Not IsNothing(thisAlbum) Then
+                If thisAlbum.Length > 30 Then thisAlbum = Mid(thisAlbum, 1, 30)
+                For i = 1 To Len(thisAlbum)
+                    data(startbyte) = Asc(Mid(thisAlbum, i, 1))
+                    startbyte = startbyte + 1
+                Next
+                startbyte = startbyte + (30 - thisAlbum.Length)
             Else
                 startbyte = startbyte + 30
             End If
