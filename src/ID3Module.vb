@@ -67,8 +67,6 @@ Public Module ID3Module
 
             ReDim data(9)
 
-            Dim thisHeader As String = "ID3300SIZE" & vbCrLf
-
             data(0) = Asc("I")
             data(1) = Asc("D")
             data(2) = Asc("3")
@@ -197,7 +195,7 @@ Public Module ID3Module
 
             'content type (audiobook)
 
-            If CBool(songStuff.GetUpperBound(0) >= 4) Then
+            If songStuff.GetUpperBound(0) >= 4 Then
                 If CBool(songStuff(4)) Then
                     startbyte = UBound(data) + 1
                     ReDim Preserve data(UBound(data) + 34 - 3)
@@ -346,7 +344,7 @@ Public Module ID3Module
             'genre
 
 
-            If CBool(songStuff.GetUpperBound(0) >= 4) Then
+            If songStuff.GetUpperBound(0) >= 4 Then
                 If CBool(songStuff(4)) Then
                     data(startbyte) = Asc("e")
                 Else
@@ -501,7 +499,7 @@ Public Module ID3Module
                     Dim sizeOfArtist As Integer = ConvertBinaryToDecimal(Mid(Convert.ToString(id3detail(i + 1), 2).PadLeft(8, "0"), 2) & Mid(Convert.ToString(id3detail(i + 2), 2).PadLeft(8, "0"), 2) & Mid(Convert.ToString(id3detail(i + 3), 2).PadLeft(8, "0"), 2) & Mid(Convert.ToString(id3detail(i + 4), 2).PadLeft(8, "0"), 2))
                     For intMX = i + 7 To i + 7 + sizeOfArtist - 1
                         'track down weird characters
-                        If CBool(id3detail(intMX) <> 0) And CBool(id3detail(intMX) > 31) And CBool(id3detail(intMX) < 127) Then
+                        If id3detail(intMX) <> 0 And id3detail(intMX) > 31 And id3detail(intMX) < 127 Then
                             thisId3(0) += Chr(id3detail(intMX))
                         End If
                     Next
@@ -511,7 +509,7 @@ Public Module ID3Module
                     Dim sizeOfSongTitle As Integer = ConvertBinaryToDecimal(Convert.ToString(id3detail(i + 1), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 2), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 3), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 4), 2).PadLeft(8, "0"))
 
                     For intMX = i + 7 To i + 7 + sizeOfSongTitle - 1
-                        If CBool(id3detail(intMX) > 31) And CBool(id3detail(intMX) < 127) Then
+                        If id3detail(intMX) > 31 And id3detail(intMX) < 127 Then
                             thisId3(1) += Chr(id3detail(intMX))
                         End If
                     Next
@@ -520,7 +518,7 @@ Public Module ID3Module
                     'Album of Song
                     Dim sizeOfAlbum As Integer = ConvertBinaryToDecimal(Convert.ToString(id3detail(i + 1), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 2), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 3), 2).PadLeft(8, "0") & Convert.ToString(id3detail(i + 4), 2).PadLeft(8, "0"))
                     For intMX = i + 7 To i + 7 + sizeOfAlbum - 1
-                        If CBool(id3detail(intMX) <> 0) And CBool(id3detail(intMX) > 31) And CBool(id3detail(intMX) < 127) Then
+                        If id3detail(intMX) <> 0 And id3detail(intMX) > 31 And id3detail(intMX) < 127 Then
                             thisId3(2) += Chr(id3detail(intMX))
                         End If
                     Next
@@ -540,8 +538,8 @@ Public Module ID3Module
                     Dim idPictureSong As String = Nothing
                     startPictureCount += 1
                     If textBuffer = "image/jpeg" Or textBuffer = "image/jpg" Or textBuffer = "image/png" Then
-                        Do Until CBool(CBool(id3detail(startPictureCount) = 255) And CBool(id3detail(startPictureCount + 1) = 216)) Or CBool(id3detail(startPictureCount) = 137 And id3detail(startPictureCount + 1) = 80 And id3detail(startPictureCount + 2) = 78 And id3detail(startPictureCount + 3) = 71 And id3detail(startPictureCount + 4) = 13 And id3detail(startPictureCount + 5) = 10 And id3detail(startPictureCount + 6) = 26 And id3detail(startPictureCount + 7) = 10)
-                            If CBool(id3detail(startPictureCount) > 31) And CBool(id3detail(startPictureCount) < 127) Then
+                        Do Until (id3detail(startPictureCount) = 255 And id3detail(startPictureCount + 1) = 216) Or (id3detail(startPictureCount) = 137 And id3detail(startPictureCount + 1) = 80 And id3detail(startPictureCount + 2) = 78 And id3detail(startPictureCount + 3) = 71 And id3detail(startPictureCount + 4) = 13 And id3detail(startPictureCount + 5) = 10 And id3detail(startPictureCount + 6) = 26 And id3detail(startPictureCount + 7) = 10)
+                            If id3detail(startPictureCount) > 31 And id3detail(startPictureCount) < 127 Then
                                 idPictureSong += Chr(id3detail(startPictureCount))
                             End If
                             startPictureCount += 1
@@ -724,7 +722,6 @@ Public Module ID3Module
         Dim thisParameters As EncoderParameters
         Dim memory As System.IO.MemoryStream
 
-        Dim imageBuff As Bitmap = Nothing
         Dim newImage As Bitmap = Nothing
 
 
@@ -756,7 +753,6 @@ Public Module ID3Module
         Dim thisParameters As EncoderParameters
         Dim memory As System.IO.MemoryStream
 
-        Dim imageBuff As Bitmap = Nothing
         Dim newImage As Bitmap = Nothing
 
 
@@ -773,7 +769,7 @@ Public Module ID3Module
            thisParameters)
 
 
-        newImage = New Bitmap(CType(memory, IO.Stream))
+        newImage = New Bitmap(memory)
 
         Return newImage
 
